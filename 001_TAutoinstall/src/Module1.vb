@@ -35,7 +35,7 @@ Module Module1
     ''' failed query yields "0", which falls to Case Else below.
     ''' </summary>
     Private devID As String = MyDevice.Device_OemInfo.Replace(ChrW(0), "").Replace(ChrW(8), "")
-    Public appdir As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase)
+    Public appdir As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
     'calls the sleep function found in the coredll.dll
     Private Declare Sub sapiSleep Lib "coredll" Alias "Sleep" (ByVal dwMilliseconds As Long)
 
@@ -285,7 +285,6 @@ Module Module1
     End Sub
 
     Public Sub readcabs(ByVal dir As String)
-        listview1.Items.Clear()
         Try
             For Each File As String In System.IO.Directory.GetFiles(dir, "*.cab")
 
@@ -548,10 +547,10 @@ Module Module1
                     Throw New Exception(ex.ToString())
                 End Try
                 If result Then
-                    ' Decodes all 129 bytes as UTF-16, which is 64 characters with the odd last
+                    ' Decodes the first 128 bytes as UTF-16, which is 64 characters with the odd last
                     ' byte dropped, padding included; the caller strips the NULs.
                     Dim TempString As String = System.Text.Encoding.Unicode.GetString( _
-                    OemInfo, 0, TempSize)
+                    OemInfo, 0, TempSize - 1)
                     Return TempString.ToString()
                 Else
                     ' "0" marks a failed query.

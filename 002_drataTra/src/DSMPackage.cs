@@ -166,9 +166,7 @@ namespace drataTra
                     jumpBack = br.BaseStream.Position;
                     br.BaseStream.Seek((long)curOffset, SeekOrigin.Begin);
                     string MODfilename = new string(br.ReadChars((int)namelen));
-                    // The last two arguments are passed as filesize then curExeBase, against the
-                    // constructor's exeBase, filesize order.
-                    thisDSM.fileEntries.Add(new DSMFile(MODfilename, flags, filesize, curExeBase));
+                    thisDSM.fileEntries.Add(new DSMFile(MODfilename, flags, curExeBase, filesize));
                     br.BaseStream.Seek(jumpBack, SeekOrigin.Begin);
                 }
 
