@@ -31,7 +31,7 @@ Module Module1
     Friend WithEvents carrierlist As New ComboBox
     Friend WithEvents StorageNotFound As New ListViewItem
     ''' <summary>
-    ''' The OEM string is decoded from the whole buffer, so trailing NUL padding is stripped here. A
+    ''' The OEM string is decoded from the buffer's whole characters, so trailing NUL padding is stripped here. A
     ''' failed query yields "0", which falls to Case Else below.
     ''' </summary>
     Private devID As String = MyDevice.Device_OemInfo.Replace(ChrW(0), "").Replace(ChrW(8), "")
