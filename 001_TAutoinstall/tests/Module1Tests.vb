@@ -205,16 +205,19 @@ Public Class Module1Tests
             "EXEC: " & appdir & "\TAutoinstall.exe -tclear", "LOCK: Disabled", "RST: Reset") & Environment.NewLine,
             File.ReadAllText(Path.Combine(appdir, "Config.txt")))
         Assert.False(File.Exists("\Windows\StartUp\tautoinstall.lnk"))
-        Assert.Equal("RUN" & vbCrLf, AutoRunLog())
+        Assert.Equal({"RUN"}, AutoRunLog(1))
     End Sub
 
-    ' The AutoRun stand-in that Install extracts and starts notes its arguments in this log.
-    Private Function AutoRunLog() As String
+    ' The AutoRun stand-in that Install extracts and starts notes its arguments in this log, a line
+    ' each start; this waits for count lines.
+    Private Function AutoRunLog(count As Integer) As String()
+        Dim lines As String() = {}
         Dim clock = Stopwatch.StartNew()
-        While Not File.Exists("\Temp\AutoRun.log") AndAlso clock.ElapsedMilliseconds < 20000
+        While lines.Length < count AndAlso clock.ElapsedMilliseconds < 20000
             Threading.Thread.Sleep(100)
+            If File.Exists("\Temp\AutoRun.log") Then lines = File.ReadAllLines("\Temp\AutoRun.log")
         End While
-        Return File.ReadAllText("\Temp\AutoRun.log")
+        Return lines
     End Function
 
     <Fact>
@@ -240,6 +243,7 @@ Public Class Module1Tests
         Assert.StartsWith(String.Join(vbCrLf, "HIDE: Disabled", "LOCK: Enabled", "CAB: \Temp\carrier.cab",
             "XML: " & appdir & "\Beta.cprov", "EXEC: "), File.ReadAllText("\Temp\Config.txt"))
         Assert.Equal({1, 0, "\Temp\AutoRun.exe", 1}, {"AutoRunFlag", "AutoRunType", "AutoRun", "InstalledCarrier"}.Select(Function(name) Registry.GetValue(Comm, name, Nothing)))
+        Assert.Equal({"RUN"}, AutoRunLog(1))
 
         Start(Sub() Assert.False(form1.Controls.Contains(carrierlist)))
 
@@ -253,5 +257,6 @@ Public Class Module1Tests
               End Sub)
         Assert.Equal(String.Join(vbCrLf, "HIDE: Disabled", "LOCK: Enabled", "EXEC: " & appdir & "\TAutoinstall.exe -tclear",
             "LOCK: Disabled", "") & Environment.NewLine, File.ReadAllText("\Temp\Config.txt"))
+        Assert.Equal({"RUN", "RUN"}, AutoRunLog(2))
     End Sub
 End Class
