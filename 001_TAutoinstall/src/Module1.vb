@@ -54,13 +54,16 @@ Module Module1
         While fs.Position < fs.Length
             ar(fs.Position) = fs.ReadByte
         End While
+        fs.Close()
         ' FileMode.Create replaces any existing file of that name.
         Dim fo As New FileStream(outPutFile, FileMode.Create)
-        For Each b As Byte In ar
-            fo.WriteByte(b)
-        Next
-        
-        fo.Close()
+        Try
+            For Each b As Byte In ar
+                fo.WriteByte(b)
+            Next
+        Finally
+            fo.Close()
+        End Try
 
     End Sub
 
@@ -133,9 +136,9 @@ Module Module1
                     sSleep(5000)
                 Case "PA10A1"
                 Case "VOGU100"
-                Case "KAIS1*0"
-                    ' The same policy value is written for this ID and for any unlisted one; the
-                    ' other listed IDs leave it as is.
+                Case If(devID Like "KAIS1*0", devID, "KAIS1*0")
+                    ' Any ID of the KAIS1*0 pattern gets the same policy value as an unlisted one,
+                    ' without the warning; the other listed IDs leave it as is.
                     Registry.SetValue("HKEY_LOCAL_MACHINE\Security\Policies\Policies", "0000101a", 1)
                 Case Else
                     Registry.SetValue("HKEY_LOCAL_MACHINE\Security\Policies\Policies", "0000101a", 1)
@@ -278,6 +281,9 @@ Module Module1
     ByVal e As EventArgs) Handles listview1.SelectedIndexChanged
         If listview1.SelectedIndices.Count > 0 Then
             If listview1.Items(listview1.SelectedIndices.Item(0)) Is StorageNotFound Then
+                ' Unselected first: a failed rescan inserts the row again, and still selected it would
+                ' start this handler again.
+                StorageNotFound.Selected = False
                 listview1.Items.Clear()
                 loadlist()
             End If
@@ -301,6 +307,8 @@ Module Module1
     End Sub
 
     Public Sub readConfig(Optional ByVal newconfig As Boolean = False)
+        ' Each read starts configtxt afresh, so a rescan does not repeat the kept lines.
+        configtxt = ""
         ' Fallback order: the path from the registry if that file exists, then Config.txt beside
         ' the exe, then a new empty \Temp\Config.txt.
         If configfile = "" Or Not System.IO.File.Exists(configfile) Then

@@ -75,6 +75,8 @@ Public Class Module1Tests
                   Assert.Equal({"SD Not Found. Click to retry.", "w.cab|\Windows\", "e1.cab|\Extended_ROM\", "e2.cab|\Extended_ROM2\", "e3.cab|\Extended ROM\", "old.cab"}, Rows())
                   Assert.Equal(Color.Red, listview1.Items(0).ForeColor)
                   Assert.Equal(Color.SkyBlue, listview1.Items(5).BackColor)
+                  listview1.Items(0).Selected = True
+                  Assert.Equal("SD Not Found. Click to retry.", listview1.Items(0).Text)
                   Directory.CreateDirectory("\Storage Card\Boot")
                   File.WriteAllText("\Storage Card\Boot\b.cab", "")
                   File.WriteAllText("\Storage Card\s.cab", "")
@@ -194,6 +196,7 @@ Public Class Module1Tests
         File.WriteAllText(Path.Combine(appdir, "Config.txt"), "HIDE: Enabled" & vbCrLf & "RST: Reset")
         Dim source As String = Nothing
         Start(Sub()
+                  refreshMenu.PerformClick()
                   listview1.Items(1).Checked = True
                   source = listview1.Items(1).Tag
                   InstallMenu.PerformClick()

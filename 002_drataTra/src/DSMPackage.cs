@@ -80,9 +80,9 @@ namespace drataTra
             string sguid = guidinFilename.Match(fiDSM.Name).Groups["guid"].Value;
             thisDSM.guid = new Guid(sguid);
 
+            BinaryReader br = null;
             try
             {
-                BinaryReader br;
                 // Encoding.Unicode makes ReadChars consume two bytes per char, so name lengths in
                 // the file count UTF-16 characters, not bytes.
                 br = new BinaryReader(new System.IO.FileStream(fiDSM.FullName, System.IO.FileMode.Open,
@@ -155,6 +155,7 @@ namespace drataTra
                 br.BaseStream.Seek(jumpBack, SeekOrigin.Begin);
 
                 // Parse the File list
+                br.BaseStream.Seek((long)thisDSM.header.dwFileListOffset, SeekOrigin.Begin);
                 for (int i = 0; i < thisDSM.header.dwFileCount; i++)
                 {
                     uint namelen = br.ReadUInt32();
@@ -171,6 +172,7 @@ namespace drataTra
                 }
 
                 // Parse the Dependency List
+                br.BaseStream.Seek((long)thisDSM.header.dwDependentOffset, SeekOrigin.Begin);
                 for (int i = 0; i < thisDSM.header.dwDependentCount; i++)
                 {
                     DSMDependency thisDep = new DSMDependency();
@@ -185,17 +187,20 @@ namespace drataTra
                     thisDSM.dependentEntries.Add(thisDep);
                 }
 
-                // Shadow GUIDs follow the dependencies directly, 16 bytes each.
+                // Shadow GUIDs, 16 bytes each.
+                br.BaseStream.Seek((long)thisDSM.header.dwShadowOffset, SeekOrigin.Begin);
                 for (int i = 0; i < thisDSM.header.dwShadowCount; i++)
                 {
                     Guid shadowEntry = new Guid(br.ReadBytes(bytesRead));
                     thisDSM.shadowEntries.Add(shadowEntry);
                 }
-
-                br.Close();
             }
             catch (Exception)
             {
+            }
+            finally
+            {
+                if (br != null) br.Close();
             }
             return thisDSM;
         }

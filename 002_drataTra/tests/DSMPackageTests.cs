@@ -20,22 +20,23 @@ namespace drataTra.Tests
                 File.Delete(file);
         }
 
-        // Writes a manifest into \Windows byte by byte: the header, the file entries from byte 116
-        // on, the dependencies, the shadow GUIDs, then the UTF-16 names they point at.
-        static string WriteDsm(Guid guid, string name, string[] files, Guid[] dependencies, Guid[] shadows)
+        // Writes a manifest into \Windows byte by byte: the header, gap bytes, the file entries, the
+        // dependencies, the shadow GUIDs, then the UTF-16 names they point at.
+        static string WriteDsm(Guid guid, string name, string[] files, Guid[] dependencies, Guid[] shadows, int gap = 0)
         {
             string path = @"\Windows\" + guid + ".dsm";
-            uint dependenciesAt = (uint)(116 + 20 * files.Length), shadowsAt = (uint)(dependenciesAt + 28 * dependencies.Length);
+            uint dependenciesAt = (uint)(116 + gap + 20 * files.Length), shadowsAt = (uint)(dependenciesAt + 28 * dependencies.Length);
             uint namesAt = (uint)(shadowsAt + 16 * shadows.Length);
             using (BinaryWriter w = new BinaryWriter(File.Create(path), Encoding.Unicode))
             {
                 foreach (uint value in new uint[] { 116, 7, 2577, 0x50000, 3, (uint)name.Length, namesAt, (uint)dependencies.Length,
-                    dependenciesAt, (uint)shadows.Length, shadowsAt, (uint)files.Length, 116, 0, 0 })
+                    dependenciesAt, (uint)shadows.Length, shadowsAt, (uint)files.Length, (uint)(116 + gap), 0, 0 })
                     w.Write(value);
                 foreach (ushort value in new ushort[] { 1, 2, 3, 4, 1, 1, 0, 9, 5, 0, 0, 1 })
                     w.Write(value);
                 w.Write(guid.ToByteArray());
                 w.Write(Gone.ToByteArray());
+                w.Write(new byte[gap]);
                 uint at = namesAt + 2 * (uint)name.Length;
                 foreach (string file in files)
                 {
@@ -73,6 +74,10 @@ namespace drataTra.Tests
                 package.fileEntries.Select(f => f.name + " " + f.flags + " " + f.exeBase + " " + f.filesize));
             Assert.Equal(Alpha + " 28 6.0.8.2", string.Join(",", package.dependentEntries.Select(d => d + " " + d.size + " " + d.dvi)));
             Assert.Equal(new[] { Gone }, package.shadowEntries);
+
+            DSMPackage moved = DSMPackage.DSMfromFile(WriteDsm(Alpha, "Alpha", new[] { "alpha.dll" }, new[] { Zeta }, new[] { Gone }, 8));
+            Assert.Equal("alpha.dll 65536 1009 " + Zeta + " " + Gone, string.Join(" ", moved.fileEntries.Single().name, moved.fileEntries.Single().exeBase,
+                moved.fileEntries.Single().filesize, moved.dependentEntries.Single(), moved.shadowEntries.Single()));
         }
 
         [Fact]

@@ -72,6 +72,7 @@ namespace belvirexLinks
                     }
                 }
             }
+            sr.Close();
         }
     }
 }
