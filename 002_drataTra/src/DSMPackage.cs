@@ -148,11 +148,9 @@ namespace drataTra
 
 
                 // Parse the Package Name
-                jumpBack = br.BaseStream.Position;
                 br.BaseStream.Seek((long)thisDSM.header.dwNameOffset, SeekOrigin.Begin);
                 char[] chars = br.ReadChars((int)thisDSM.header.dwNameLength);
                 thisDSM.name = new string(chars);
-                br.BaseStream.Seek(jumpBack, SeekOrigin.Begin);
 
                 // Parse the File list
                 br.BaseStream.Seek((long)thisDSM.header.dwFileListOffset, SeekOrigin.Begin);

@@ -76,8 +76,9 @@ namespace drataTra.Tests
             Assert.Equal(new[] { Gone }, package.shadowEntries);
 
             DSMPackage moved = DSMPackage.DSMfromFile(WriteDsm(Alpha, "Alpha", new[] { "alpha.dll" }, new[] { Zeta }, new[] { Gone }, 8));
-            Assert.Equal("alpha.dll 65536 1009 " + Zeta + " " + Gone, string.Join(" ", moved.fileEntries.Single().name, moved.fileEntries.Single().exeBase,
-                moved.fileEntries.Single().filesize, moved.dependentEntries.Single(), moved.shadowEntries.Single()));
+            DSMFile file = moved.fileEntries.Single();
+            Assert.Equal("alpha.dll 65536 1009 " + Zeta + " " + Gone, string.Join(" ", file.name, file.exeBase, file.filesize,
+                moved.dependentEntries.Single(), moved.shadowEntries.Single()));
         }
 
         [Fact]
