@@ -34,7 +34,7 @@ Module Module1
     ''' The OEM string is decoded from the buffer's whole characters, so trailing NUL padding is stripped here. A
     ''' failed query yields "0", which falls to Case Else below.
     ''' </summary>
-    Private devID As String = MyDevice.Device_OemInfo.Replace(ChrW(0), "").Replace(ChrW(8), "")
+    Private devID As String = MyDevice.Device_OemInfo.Replace(vbNullChar, "").Replace(vbBack, "")
     Public appdir As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
     'calls the sleep function found in the coredll.dll
     Private Declare Sub sapiSleep Lib "coredll" Alias "Sleep" (ByVal dwMilliseconds As Long)
@@ -142,13 +142,13 @@ Module Module1
                     Registry.SetValue("HKEY_LOCAL_MACHINE\Security\Policies\Policies", "0000101a", 1)
                 Case Else
                     Registry.SetValue("HKEY_LOCAL_MACHINE\Security\Policies\Policies", "0000101a", 1)
-                    MsgBox("You have an untested device." & ChrW(13) & ChrW(10) & "(" & devID & ")")
+                    MsgBox("You have an untested device." & vbCrLf & "(" & devID & ")")
             End Select
 
             Application.Run(form1)
 
         Catch ex As Exception
-            MsgBox("TAutoinstall couldn't initialize." & ChrW(13) & ChrW(10) & ex.Message)
+            MsgBox("TAutoinstall couldn't initialize." & vbCrLf & ex.Message)
         End Try
 
     End Sub
@@ -271,7 +271,7 @@ Module Module1
             readConfig()
         Else
             For Each direct As String In dirs
-                readcabs(direct.Replace(ChrW(34), ""))
+                readcabs(direct.Replace(ControlChars.Quote, ""))
             Next
             readConfig()
         End If
@@ -317,8 +317,8 @@ Module Module1
                 Dim fstream As System.IO.FileStream = System.IO.File.Create(configfile)
                 ' The new file stays empty; these defaults live only in configtxt until Install
                 ' writes it out.
-                configtxt &= "HIDE: Disabled" & ChrW(13) & ChrW(10)
-                configtxt &= "LOCK: Enabled" & ChrW(13) & ChrW(10)
+                configtxt &= "HIDE: Disabled" & vbCrLf
+                configtxt &= "LOCK: Enabled" & vbCrLf
                 fstream.Close()
                 ' Only a created file is stored in the registry; Config.txt beside the exe is not.
                 Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\COMM", "AutoRunCFG", configfile)
@@ -355,10 +355,10 @@ Module Module1
                     If line.Substring(line.IndexOf("\")).ToLower.EndsWith("tautoinstall.exe") Or line.EndsWith("TAutoinstall.exe -tclear") Then
 
                     Else
-                        configtxt &= line & ChrW(13) & ChrW(10)
+                        configtxt &= line & vbCrLf
                     End If
                 Else
-                    configtxt &= line & ChrW(13) & ChrW(10)
+                    configtxt &= line & vbCrLf
                 End If
             End If
         Loop
@@ -387,23 +387,23 @@ Module Module1
         form1.Menu = menu1
     End Sub
 
-    Private Sub MenuItem2_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles InstallMenu.Click
-        Dim carrier As String = ""
+    Private Sub InstallMenu_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles InstallMenu.Click
+        Dim newLines As String = ""
 
-        Dim xml1 As String = "<wap-provisioningdoc>" & ChrW(13) & ChrW(10) & "<characteristic type=""FileOperation"">" & ChrW(13) & ChrW(10)
-        Dim xml2 As String = "</characteristic>" & ChrW(13) & ChrW(10) & "</wap-provisioningdoc>" & ChrW(13) & ChrW(10)
+        Dim xml1 As String = "<wap-provisioningdoc>" & vbCrLf & "<characteristic type=""FileOperation"">" & vbCrLf
+        Dim xml2 As String = "</characteristic>" & vbCrLf & "</wap-provisioningdoc>" & vbCrLf
         Dim xml3 As String = "<characteristic type="""
-        Dim xml4 As String = """ translation=""install"">" & ChrW(13) & ChrW(10) & "<characteristic type=""Delete"">" & ChrW(13) & ChrW(10) & "<parm name=""ForceDelete""/>" & ChrW(13) & ChrW(10) & "</characteristic>" & ChrW(13) & ChrW(10) & _
-                    "</characteristic>" & ChrW(13) & ChrW(10)
+        Dim xml4 As String = """ translation=""install"">" & vbCrLf & "<characteristic type=""Delete"">" & vbCrLf & "<parm name=""ForceDelete""/>" & vbCrLf & "</characteristic>" & vbCrLf & _
+                    "</characteristic>" & vbCrLf
 
         If doCarriers Then
             If carrierlist.SelectedItem <> "Choose Your Carrier" And carrierlist.SelectedItem <> "None" Then
                 ' Overwrites any earlier carrier.cab. The XML line below points at the .cprov with
                 ' the same base name as the .cpack.
                 System.IO.File.Copy(appdir & "\" & carrierlist.SelectedItem.ToString & ".cpack", "\Temp\carrier.cab", True)
-                carrier &= "CAB: \Temp\carrier.cab" & ChrW(13) & ChrW(10)
+                newLines &= "CAB: \Temp\carrier.cab" & vbCrLf
                 xml1 &= xml3 & "\Temp\carrier.cab" & xml4
-                carrier &= "XML: " & appdir & "\" & carrierlist.SelectedItem.ToString & ".cprov" & ChrW(13) & ChrW(10)
+                newLines &= "XML: " & appdir & "\" & carrierlist.SelectedItem.ToString & ".cprov" & vbCrLf
                 autoexec = "AutoRun-Titan.exe"
                 Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\Comm", "AutoRunFlag", 1)
                 Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\Comm", "AutoRunType", 0)
@@ -439,9 +439,9 @@ Module Module1
                 ' For each checked cab: the source (CPY1), the copy target in \Temp (CPY2), then
                 ' an install from the \Temp copy. Green marks rows already written, and DoEvents
                 ' repaints during the loop.
-                carrier &= "CPY1:" & cabfile & ChrW(13) & ChrW(10)
-                carrier &= "CPY2:" & "\Temp\" & cabname & ChrW(13) & ChrW(10)
-                carrier &= "CAB: \Temp\" & cabname & ChrW(13) & ChrW(10)
+                newLines &= "CPY1:" & cabfile & vbCrLf
+                newLines &= "CPY2:" & "\Temp\" & cabname & vbCrLf
+                newLines &= "CAB: \Temp\" & cabname & vbCrLf
                 xml1 &= xml3 & "\Temp\" & cabname & xml4
                 item.BackColor = Color.LightGreen
                 Application.DoEvents()
@@ -450,18 +450,18 @@ Module Module1
         xml1 &= xml2
         ' Avoids a doubled backslash when the exe is at the root, giving "\TAutoinstall.exe".
         If appdir = "\" Then
-            carrier &= "EXEC: " & appdir & "TAutoinstall.exe -tclear" & ChrW(13) & ChrW(10)
+            newLines &= "EXEC: " & appdir & "TAutoinstall.exe -tclear" & vbCrLf
         Else
-            carrier &= "EXEC: " & appdir & "\TAutoinstall.exe -tclear" & ChrW(13) & ChrW(10)
+            newLines &= "EXEC: " & appdir & "\TAutoinstall.exe -tclear" & vbCrLf
         End If
 
-        carrier &= "LOCK: Disabled" & ChrW(13) & ChrW(10)
+        newLines &= "LOCK: Disabled" & vbCrLf
         If doReset Then
             ' RST is the last line and has no line break of its own; WriteLine adds the final one.
-            carrier &= "RST: Reset"
+            newLines &= "RST: Reset"
         End If
         ' configtxt now holds the lines readConfig kept plus these new entries.
-        Module1.configtxt &= carrier
+        configtxt &= newLines
         ' StreamWriter replaces the config file's whole content.
         Dim writer As New StreamWriter(configfile)
         writer.WriteLine(configtxt)
@@ -489,21 +489,21 @@ Module Module1
 
     End Sub
 
-    Private Sub MenuItem4_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckAll.Click
+    Private Sub CheckAll_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckAll.Click
         For Each item As ListViewItem In listview1.Items
             item.Checked = True
         Next
     End Sub
 
-    Private Sub MenuItem5_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles unCheckAll.Click
+    Private Sub unCheckAll_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles unCheckAll.Click
         For Each item As ListViewItem In listview1.Items
             item.Checked = False
         Next
     End Sub
-    Private Sub MenuItem6_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ExitMenu.Click
+    Private Sub ExitMenu_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ExitMenu.Click
         ' MsgBox returns a MsgBoxResult; comparing it with DialogResult.Yes works because both
         ' enums give Yes the value 6.
-        Select Case MsgBox("It is recommended that you click 'Install' even if no cabs are selected." & ChrW(13) & ChrW(10) & "Exit anyway?", MsgBoxStyle.YesNo, "Exit?")
+        Select Case MsgBox("It is recommended that you click 'Install' even if no cabs are selected." & vbCrLf & "Exit anyway?", MsgBoxStyle.YesNo, "Exit?")
             Case DialogResult.Yes
                 form1.Close()
         End Select
@@ -557,9 +557,8 @@ Module Module1
                 If result Then
                     ' Decodes the first 128 bytes as UTF-16, which is 64 characters with the odd last
                     ' byte dropped, padding included; the caller strips the NULs.
-                    Dim TempString As String = System.Text.Encoding.Unicode.GetString( _
+                    Return System.Text.Encoding.Unicode.GetString( _
                     OemInfo, 0, TempSize - 1)
-                    Return TempString.ToString()
                 Else
                     ' "0" marks a failed query.
                     Return "0"

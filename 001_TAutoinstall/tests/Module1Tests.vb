@@ -141,7 +141,7 @@ Public Class Module1Tests
         Assert.Null(Registry.GetValue(Policies, "0000101a", Nothing))
 
         Environment.SetEnvironmentVariable("DEVICE_OEMINFO", "ZZ9")
-        devID.SetValue(Nothing, MyDevice.Device_OemInfo.Replace(ChrW(0), ""))
+        devID.SetValue(Nothing, MyDevice.Device_OemInfo.Replace(vbNullChar, ""))
         Start(Sub() Assert.Equal({"You have an untested device." & vbCrLf & "(ZZ9)"}, boxes))
         Assert.Equal(1, Registry.GetValue(Policies, "0000101a", Nothing))
 

@@ -3,6 +3,6 @@
 ' this one only appends a line with its arguments to \Temp\AutoRun.log.
 Module AutoRun
     Sub Main(ByVal args() As String)
-        IO.File.AppendAllText("\Temp\AutoRun.log", String.Join(" ", args) & ChrW(13) & ChrW(10))
+        IO.File.AppendAllText("\Temp\AutoRun.log", String.Join(" ", args) & vbCrLf)
     End Sub
 End Module
