@@ -88,7 +88,7 @@ namespace drataTra
                 br = new BinaryReader(new System.IO.FileStream(fiDSM.FullName, System.IO.FileMode.Open,
                                 FileAccess.Read), Encoding.Unicode);
 
-                int bytesRead = 0;
+                int guidLength = 0;
                 // The header is read strictly in file order: 15 uints (60 bytes), three versions
                 // of 4 ushorts (24 bytes) and two GUIDs (32 bytes), so the stream is at byte 116
                 // afterwards.
@@ -125,15 +125,15 @@ namespace drataTra
                 thisDSM.header.InterfaceVersion.QFELevel = br.ReadUInt16();
                 thisDSM.header.InterfaceVersion.BuildNumber = br.ReadUInt16();
 
-                // A GUID is 16 bytes. bytesRead keeps that length for the later dependency and
+                // A GUID is 16 bytes. guidLength keeps that length for the later dependency and
                 // shadow GUID reads.
                 byte[] buf = new byte[Guid.Empty.ToByteArray().Length];
-                bytesRead = buf.Length;
+                guidLength = buf.Length;
 
-                br.Read(buf, 0, bytesRead);
+                br.Read(buf, 0, guidLength);
                 thisDSM.header.PackageGuid = new Guid(buf);
 
-                br.Read(buf, 0, bytesRead);
+                br.Read(buf, 0, guidLength);
                 thisDSM.header.InterfaceGuid = new Guid(buf);
 
 
@@ -148,12 +148,12 @@ namespace drataTra
 
 
                 // Parse the Package Name
-                br.BaseStream.Seek((long)thisDSM.header.dwNameOffset, SeekOrigin.Begin);
+                br.BaseStream.Seek(thisDSM.header.dwNameOffset, SeekOrigin.Begin);
                 char[] chars = br.ReadChars((int)thisDSM.header.dwNameLength);
                 thisDSM.name = new string(chars);
 
                 // Parse the File list
-                br.BaseStream.Seek((long)thisDSM.header.dwFileListOffset, SeekOrigin.Begin);
+                br.BaseStream.Seek(thisDSM.header.dwFileListOffset, SeekOrigin.Begin);
                 for (int i = 0; i < thisDSM.header.dwFileCount; i++)
                 {
                     uint namelen = br.ReadUInt32();
@@ -163,14 +163,14 @@ namespace drataTra
                     curExeBase = br.ReadUInt32();
 
                     jumpBack = br.BaseStream.Position;
-                    br.BaseStream.Seek((long)curOffset, SeekOrigin.Begin);
+                    br.BaseStream.Seek(curOffset, SeekOrigin.Begin);
                     string MODfilename = new string(br.ReadChars((int)namelen));
                     thisDSM.fileEntries.Add(new DSMFile(MODfilename, flags, curExeBase, filesize));
                     br.BaseStream.Seek(jumpBack, SeekOrigin.Begin);
                 }
 
                 // Parse the Dependency List
-                br.BaseStream.Seek((long)thisDSM.header.dwDependentOffset, SeekOrigin.Begin);
+                br.BaseStream.Seek(thisDSM.header.dwDependentOffset, SeekOrigin.Begin);
                 for (int i = 0; i < thisDSM.header.dwDependentCount; i++)
                 {
                     DSMDependency thisDep = new DSMDependency();
@@ -181,15 +181,15 @@ namespace drataTra
                     thisDep.dvi.BuildNumber = br.ReadUInt16();
                     // ReadBytes returns fewer bytes at end of stream, and Guid then throws, which
                     // ends parsing silently.
-                    thisDep.thisGUID = new Guid(br.ReadBytes(bytesRead));
+                    thisDep.thisGUID = new Guid(br.ReadBytes(guidLength));
                     thisDSM.dependentEntries.Add(thisDep);
                 }
 
                 // Shadow GUIDs, 16 bytes each.
-                br.BaseStream.Seek((long)thisDSM.header.dwShadowOffset, SeekOrigin.Begin);
+                br.BaseStream.Seek(thisDSM.header.dwShadowOffset, SeekOrigin.Begin);
                 for (int i = 0; i < thisDSM.header.dwShadowCount; i++)
                 {
-                    Guid shadowEntry = new Guid(br.ReadBytes(bytesRead));
+                    Guid shadowEntry = new Guid(br.ReadBytes(guidLength));
                     thisDSM.shadowEntries.Add(shadowEntry);
                 }
             }
