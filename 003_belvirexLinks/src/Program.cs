@@ -29,7 +29,7 @@ namespace belvirexLinks
         private static void processnuelinks(string filename)
         {
             string destdir = null, lnkname;
-            bool nl = false;
+            bool destdirRead = false;
 
             System.IO.StreamReader sr = new System.IO.StreamReader(new System.IO.FileStream(filename, System.IO.FileMode.Open, System.IO.FileAccess.Read));
 
@@ -44,10 +44,10 @@ namespace belvirexLinks
 
                 // The first remaining line of each file is taken as the target folder; every later
                 // line is a shortcut name without the .lnk extension.
-                if (!nl)
+                if (!destdirRead)
                 {
                     destdir = line;
-                    nl = true;
+                    destdirRead = true;
                     continue;
                 }
 
